@@ -212,7 +212,7 @@ Friend MustInherit Class PackageBase
     ''' <param name="ThePath"></param>
     ''' <remarks></remarks>
     Protected Sub UnpackPath(ByVal fs As FileStream, ByVal ThePath As String)
-        Dim ByteSign As BagSign
+        Dim ByteSign As Integer ' ReadByte gives -1 at the end of the file
         Dim ByteFiles As Byte()
 
         Do
@@ -258,11 +258,11 @@ Friend MustInherit Class PackageBase
     End Sub
 
     ''' <summary>
-    ''' Rejects names that hold a volume separator or a ".." segment. When ThePath is not empty, it
+    ''' Rejects names that hold a volume separator (where it differs from the directory separator) or a ".." segment. When ThePath is not empty, it
     ''' also rejects names whose full path does not begin with ThePath's full path.
     ''' </summary>
     Private Shared Function ResolveEntryPath(ByVal ThePath As String, ByVal EntryName As String) As String
-        If EntryName.IndexOf(Path.VolumeSeparatorChar) >= 0 Then
+        If Path.VolumeSeparatorChar <> Path.DirectorySeparatorChar AndAlso EntryName.IndexOf(Path.VolumeSeparatorChar) >= 0 Then
             Throw New InvalidDataException("Invalid entry name: " & EntryName)
         End If
         For Each part As String In EntryName.Split(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)

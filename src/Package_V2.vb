@@ -5,7 +5,7 @@ Imports System.Threading
 Friend Class Package_V2
     Inherits PackageBase
     Public Overrides Sub Pack(ByVal SourceDir As String, ByVal TargetPath As String)
-        If Not SourceDir.EndsWith("\") Then SourceDir += "\"
+        If Not SourceDir.EndsWith(Path.DirectorySeparatorChar) Then SourceDir += Path.DirectorySeparatorChar
         Using fs As System.IO.FileStream = File.Open(TargetPath, FileMode.Create, FileAccess.Write) 'when creating files, set to lock the file
             WriteString(fs, 0, "lpf") '写文件头标记
             WriteString(fs, 8, "2.00") '写文件版本
@@ -34,7 +34,7 @@ Friend Class Package_V2
     End Sub
 
     Public Overrides Sub Unpack(ByVal SourcePath As String, ByVal TargetDir As String)
-        If Not TargetDir.EndsWith("\") Then TargetDir += "\"
+        If Not TargetDir.EndsWith(Path.DirectorySeparatorChar) Then TargetDir += Path.DirectorySeparatorChar
         Using fs As System.IO.FileStream = File.Open(SourcePath, FileMode.Open, FileAccess.Read)
             If ReadString(fs, 0, 8) <> "lpf" Then Throw New Exception("The file is not a standard Talvalia package file.")
             If ReadString(fs, 8, 8) <> "2.00" Then Throw New Exception("The version of file is not ""V2.00"".")
