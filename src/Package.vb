@@ -21,6 +21,16 @@ Public Class Package
             pg.Pack(SourceDir, TargetPath)
         End Using
     End Sub
+    '创建打包文件
+    '<param name="SourceDir">源目录</param>
+    '<param name="TargetPath">目标路径</param>
+    Public Shared Sub Pack_V2(ByVal SourceDir As String, ByVal TargetPath As String)
+        Using pg As New Package_V2
+            AddHandler pg.PackFileChanged, AddressOf Pg_PackFileChanged
+            AddHandler pg.UnpackFileChanged, AddressOf Pg_UnpackFileChanged
+            pg.Pack(SourceDir, TargetPath)
+        End Using
+    End Sub
     '解包文件
     '<param name="SourcePath">源文件路径</param>
     '<param name="TargetDir ">目标目录</param>

@@ -17,13 +17,13 @@ Friend Class Package_V2
 
     Protected Overrides Sub ReadFileBytes(ByVal FilePath As String, ByRef TheBytes As Byte())
         Using ms As New MemoryStream
-            Using DefStream As New DeflateStream(ms, CompressionMode.Compress)
+            Using DefStream As New DeflateStream(ms, CompressionMode.Compress, True)
                 Dim fs As FileStream = File.Open(FilePath, FileMode.Open, FileAccess.Read)
                 Dim b(fs.Length - 1) As Byte
                 fs.Read(b, 0, b.Length)
                 DefStream.Write(b, 0, b.Length) '写压缩文件信息
                 DefStream.Flush()
-                Threading.Thread.Sleep(10) '解决DeflateStream释放问题
+                DefStream.Close()
                 ReDim TheBytes(ms.Length - 1)
                 ms.Position = 0
                 ms.Read(TheBytes, 0, ms.Length) '写入数组

@@ -5,17 +5,15 @@ Public Class PackageTests
         Return dir
     End Function
 
-    ' a.txt, sub/b.txt, sub/inner/c.bin (binary), empty/ and an empty file
+    ' a.txt, sub/b.txt, sub/inner/c.bin (200,000 random bytes), empty/ and an empty file
     Private Shared Function MakeTree(ByVal dir As String) As String
         Dim source As String = Path.Combine(dir, "src")
         Directory.CreateDirectory(Path.Combine(source, "sub", "inner"))
         Directory.CreateDirectory(Path.Combine(source, "empty"))
         File.WriteAllText(Path.Combine(source, "a.txt"), "hello")
         File.WriteAllText(Path.Combine(source, "sub", "b.txt"), "second file")
-        Dim binary(299) As Byte
-        For i As Integer = 0 To binary.Length - 1
-            binary(i) = CByte(i Mod 256)
-        Next
+        Dim binary(199999) As Byte
+        Call New Random(1).NextBytes(binary)
         File.WriteAllBytes(Path.Combine(source, "sub", "inner", "c.bin"), binary)
         File.WriteAllBytes(Path.Combine(source, "zero.dat"), New Byte() {})
         Return source
@@ -87,6 +85,24 @@ Public Class PackageTests
         Assert.Equal({"a.txt", "sub" & sep & "b.txt", "sub" & sep & "inner" & sep & "c.bin", "zero.dat"}, events.Select(Function(e) e.FileName).OrderBy(Function(n) n, StringComparer.Ordinal))
         Assert.Equal(New Long() {1, 2, 3, 4}, events.Select(Function(e) e.FileCurrentCount))
         Assert.All(events, Sub(e) Assert.Equal(4L, e.FileAllCount))
+    End Sub
+
+    <Fact>
+    Public Sub Pack_V2_ThenUnPack_GivesBackTheTreeAndReportsEachFile()
+        Dim dir As String = NewTempDir()
+        Dim source As String = MakeTree(dir)
+        Dim names As New List(Of String)
+        Dim handler As Package.PackFileChangedEventHandler = Sub(sender, e) names.Add(e.FileName)
+        AddHandler Package.PackFileChanged, handler
+        Try
+            Package.Pack_V2(source, Path.Combine(dir, "p.lpf"))
+        Finally
+            RemoveHandler Package.PackFileChanged, handler
+        End Try
+        Package.UnPack(Path.Combine(dir, "p.lpf"), Path.Combine(dir, "out"))
+        AssertSameTree(source, Path.Combine(dir, "out"))
+        Dim sep As Char = Path.DirectorySeparatorChar
+        Assert.Equal({"a.txt", "sub" & sep & "b.txt", "sub" & sep & "inner" & sep & "c.bin", "zero.dat"}, names.OrderBy(Function(n) n, StringComparer.Ordinal))
     End Sub
 
     <Fact>
