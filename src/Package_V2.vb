@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.IO.Compression
-Imports System.Threading
 
 Friend Class Package_V2
     Inherits PackageBase

@@ -19,6 +19,9 @@ Public Class PackageTests
         Return source
     End Function
 
+    ' The files of MakeTree's tree, as the events name them.
+    Private Shared ReadOnly TreeFiles As String() = {"a.txt", Path.Combine("sub", "b.txt"), Path.Combine("sub", "inner", "c.bin"), "zero.dat"}
+
     Private Shared Sub AssertSameTree(ByVal expected As String, ByVal actual As String)
         Dim relative = Function(root As String, items As String()) items.Select(Function(p) p.Substring(root.Length)).OrderBy(Function(p) p).ToArray()
         Assert.Equal(relative(expected, Directory.GetDirectories(expected, "*", SearchOption.AllDirectories)), relative(actual, Directory.GetDirectories(actual, "*", SearchOption.AllDirectories)))
@@ -81,8 +84,7 @@ Public Class PackageTests
             RemoveHandler Package.UnpackFileChanged, handler
         End Try
         AssertSameTree(source, Path.Combine(dir, "out"))
-        Dim sep As Char = Path.DirectorySeparatorChar
-        Assert.Equal({"a.txt", "sub" & sep & "b.txt", "sub" & sep & "inner" & sep & "c.bin", "zero.dat"}, events.Select(Function(e) e.FileName).OrderBy(Function(n) n, StringComparer.Ordinal))
+        Assert.Equal(TreeFiles, events.Select(Function(e) e.FileName).OrderBy(Function(n) n, StringComparer.Ordinal))
         Assert.Equal(New Long() {1, 2, 3, 4}, events.Select(Function(e) e.FileCurrentCount))
         Assert.All(events, Sub(e) Assert.Equal(4L, e.FileAllCount))
     End Sub
@@ -101,8 +103,7 @@ Public Class PackageTests
         End Try
         Package.UnPack(Path.Combine(dir, "p.lpf"), Path.Combine(dir, "out"))
         AssertSameTree(source, Path.Combine(dir, "out"))
-        Dim sep As Char = Path.DirectorySeparatorChar
-        Assert.Equal({"a.txt", "sub" & sep & "b.txt", "sub" & sep & "inner" & sep & "c.bin", "zero.dat"}, names.OrderBy(Function(n) n, StringComparer.Ordinal))
+        Assert.Equal(TreeFiles, names.OrderBy(Function(n) n, StringComparer.Ordinal))
     End Sub
 
     <Fact>
