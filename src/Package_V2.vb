@@ -47,7 +47,7 @@ Friend Class Package_V2
             ms.Write(TheBytes, 0, TheBytes.Length) '将字节数组加入流
             ms.Position = 0
             Using DefStream As New DeflateStream(ms, CompressionMode.Decompress)
-                Dim fs As Stream = File.Open(FilePath, FileMode.Create, FileAccess.Write) 'When creating files, set to lock the file.
+                Using fs As Stream = File.Open(FilePath, FileMode.Create, FileAccess.Write) 'When creating files, set to lock the file.
                 Dim BV As Integer
                 Do
                     BV = DefStream.ReadByte
@@ -55,6 +55,7 @@ Friend Class Package_V2
                 Loop While BV >= 0
                 fs.Flush()
                 fs.Close()
+                End Using
             End Using
             ms.Close()
         End Using
