@@ -159,7 +159,7 @@ Friend MustInherit Class PackageBase
     ''' <param name="ThePath"></param>
     ''' <param name="LocalPathLen"></param>
     ''' <remarks></remarks>
-    Protected Sub PackPath(ByVal fs As FileStream, ByVal ThePath As String, ByVal LocalPathLen As String)
+    Protected Sub PackPath(ByVal fs As FileStream, ByVal ThePath As String, ByVal LocalPathLen As Integer)
         ' Subfolders are written before files, and each one is followed at once by its own
         ' contents. On unpacking, this means a folder entry always comes before anything inside
         ' it.
@@ -223,7 +223,6 @@ Friend MustInherit Class PackageBase
             Dim ReadS As String = ""
             Dim ReadN As Long = 0L
             ByteFiles = Nothing
-            Dim RefNum As Long = 0L
 
             Select Case ByteSign
                 Case BagSign.Dir '2个字节
