@@ -5,7 +5,7 @@ Imports System.Math
 Friend MustInherit Class PackageBase
     Implements IDisposable
 
-#Region "3.事件"
+#Region "事件"
     ''' <summary>
     ''' Each archive entry starts with one of these bytes; on unpacking, a sign byte of 0 ends the
     ''' read loop.
@@ -33,14 +33,14 @@ Friend MustInherit Class PackageBase
 
 #End Region
 
-#Region "1.变量"
+#Region "变量"
     Protected Property FileCurrentCount As Long
     Protected Property FileAllCount As Long
 
     Private MyEnc As Encoding = Encoding.UTF8
 #End Region
 
-#Region "2.公开方法——继承实现"
+#Region "公开方法——继承实现"
     ''' <summary>
     ''' 打包文件
     ''' </summary>
@@ -58,7 +58,7 @@ Friend MustInherit Class PackageBase
 
 #End Region
 
-#Region "3.私有方法"
+#Region "私有方法"
     ''' <summary>
     ''' 读文件——获取文件字节数组
     ''' </summary>
@@ -76,7 +76,7 @@ Friend MustInherit Class PackageBase
 
 #End Region
 
-#Region "4.保护方法"
+#Region "保护方法"
 
     ''' <summary>
     ''' 读取字符串
