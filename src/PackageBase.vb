@@ -11,8 +11,8 @@ Friend MustInherit Class PackageBase
     ''' read loop.
     ''' </summary>
     Enum BagSign As Byte
-        Dir = 1I
-        File = 2I
+        Dir = 1
+        File = 2
     End Enum
 
     ''' <summary>
@@ -91,7 +91,7 @@ Friend MustInherit Class PackageBase
         ' zero bytes reads back as the text alone.
         Dim TheBytes As Byte() = New Byte(Len - 1) {}
         fs.Position = Pos
-        fs.Read(TheBytes, 0I, Len)
+        fs.Read(TheBytes, 0, Len)
         Return MyEnc.GetString(TheBytes).Replace(vbNullChar, "")
     End Function
 
@@ -105,7 +105,7 @@ Friend MustInherit Class PackageBase
     Protected Sub WriteString(ByVal fs As FileStream, ByVal Pos As Long, ByVal Content As String)
         Dim TheBytes As Byte() = MyEnc.GetBytes(Content)
         fs.Position = Pos
-        fs.Write(TheBytes, 0I, TheBytes.Length)
+        fs.Write(TheBytes, 0, TheBytes.Length)
     End Sub
 
     ''' <summary>
@@ -166,7 +166,7 @@ Friend MustInherit Class PackageBase
         Dim PathList As String() = Directory.GetDirectories(ThePath)
         Dim LocalPath As String
         Dim ByteNames As Byte()
-        For i As Integer = 0I To UBound(PathList)
+        For i As Integer = 0 To UBound(PathList)
             ' The first LocalPathLen characters are stripped from the path. Unpacking joins the
             ' rest onto the target folder by plain concatenation, so the separator must come from
             ' one side.
@@ -175,13 +175,13 @@ Friend MustInherit Class PackageBase
             ' 65535 bytes keeps only the low two bytes of its length.
             fs.WriteByte(BagSign.Dir)
             ByteNames = MyEnc.GetBytes(LocalPath)
-            WriteNumber(fs, fs.Position, 2I, ByteNames.Length)
-            fs.Write(ByteNames, 0I, ByteNames.Length)
+            WriteNumber(fs, fs.Position, 2, ByteNames.Length)
+            fs.Write(ByteNames, 0, ByteNames.Length)
             PackPath(fs, PathList(i), LocalPathLen)
         Next
 
         Dim FileList As String() = Directory.GetFiles(ThePath)
-        For i As Integer = 0I To UBound(FileList)
+        For i As Integer = 0 To UBound(FileList)
             LocalPath = FileList(i).Substring(LocalPathLen, Len(FileList(i)) - LocalPathLen)
 
             FileCurrentCount += 1L
@@ -194,14 +194,14 @@ Friend MustInherit Class PackageBase
             ' content.
             fs.WriteByte(BagSign.File)
             ByteNames = MyEnc.GetBytes(LocalPath)
-            WriteNumber(fs, fs.Position, 2I, ByteNames.Length)
-            fs.Write(ByteNames, 0I, ByteNames.Length)
+            WriteNumber(fs, fs.Position, 2, ByteNames.Length)
+            fs.Write(ByteNames, 0, ByteNames.Length)
 
             ' ByteNames is reused here and replaced by the file's contents.
             ReadFileBytes(FileList(i), ByteNames)
 
-            WriteNumber(fs, fs.Position, 4I, ByteNames.Length)
-            fs.Write(ByteNames, 0I, ByteNames.Length)
+            WriteNumber(fs, fs.Position, 4, ByteNames.Length)
+            fs.Write(ByteNames, 0, ByteNames.Length)
         Next
     End Sub
 
@@ -226,17 +226,17 @@ Friend MustInherit Class PackageBase
 
             Select Case ByteSign
                 Case BagSign.Dir '2个字节
-                    ReadL = ReadNumber(fs, fs.Position, 2I)
+                    ReadL = ReadNumber(fs, fs.Position, 2)
 
                     ByteFiles = New Byte(ReadL - 1) {}
-                    fs.Read(ByteFiles, 0I, ReadL)
+                    fs.Read(ByteFiles, 0, ReadL)
                     Dim path As String = ResolveEntryPath(ThePath, MyEnc.GetString(ByteFiles))
                     If Not Directory.Exists(path) Then Directory.CreateDirectory(path)
 
                 Case BagSign.File '2个字节+4个字节
-                    ReadL = ReadNumber(fs, fs.Position, 2I)
+                    ReadL = ReadNumber(fs, fs.Position, 2)
                     ByteFiles = New Byte(ReadL - 1) {}
-                    fs.Read(ByteFiles, 0I, ReadL)
+                    fs.Read(ByteFiles, 0, ReadL)
                     ReadS = MyEnc.GetString(ByteFiles)
                     Dim path As String = ResolveEntryPath(ThePath, ReadS)
 
@@ -246,9 +246,9 @@ Friend MustInherit Class PackageBase
                     ' Raised before the contents are read and written to disk.
                     RaiseEvent UnpackFileChanged(Me, e)
 
-                    ReadN = ReadNumber(fs, fs.Position, 4I)
+                    ReadN = ReadNumber(fs, fs.Position, 4)
                     ByteFiles = New Byte(ReadN - 1) {}
-                    fs.Read(ByteFiles, 0I, ReadN)
+                    fs.Read(ByteFiles, 0, ReadN)
 
                     WriteFileBytes(path, ByteFiles)
 
